@@ -196,3 +196,13 @@ Partial Friend NotInheritable Class MySettings
         End Set
     End Property
 End Class
+
+Namespace My
+    Friend Module MySettingsProperty
+        Friend ReadOnly Property Settings() As MySettings
+            Get
+                Return MySettings.Default
+            End Get
+        End Property
+    End Module
+End Namespace
