@@ -9,7 +9,7 @@
 ''' </summary>
 Public Class SearchStubServer
     Private Shared ReadOnly SoapNs As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
-    Private Const SearchNs As String = "urn:Microsoft.Search"
+    Private Shared ReadOnly SearchNs As XNamespace = "urn:Microsoft.Search"
 
     Private ReadOnly _listener As New HttpListener()
     Private ReadOnly _data As New DataSet()
@@ -60,15 +60,15 @@ Public Class SearchStubServer
             End If
             Dim request As XElement = XDocument.Load(context.Request.InputStream).Root.Element(SoapNs + "Body").Elements().First()
             method = request.Name.LocalName
-            Select Case method
-                Case "GetSearchMetadata"
+            Select Case request.Name
+                Case SearchNs + "GetSearchMetadata"
                     result = GetSearchMetadata()
-                Case "Query"
-                    result = Query(XDocument.Parse(request.Value).Root.Element("Query"))
-                Case "QueryEx"
-                    result = QueryEx(XDocument.Parse(request.Value).Root.Element("Query"))
+                Case SearchNs + "Query"
+                    result = Query(XDocument.Parse(request.Element(SearchNs + "queryXml").Value).Root.Element("Query"))
+                Case SearchNs + "QueryEx"
+                    result = QueryEx(XDocument.Parse(request.Element(SearchNs + "queryXml").Value).Root.Element("Query"))
                 Case Else
-                    Throw New NotSupportedException("No web method " & method)
+                    Throw New NotSupportedException("No web method " & request.Name.ToString())
             End Select
         Catch ex As Exception
             result = ex
@@ -83,9 +83,11 @@ Public Class SearchStubServer
                 writer.WriteStartElement("soap", "Fault", SoapNs.NamespaceName)
                 writer.WriteElementString("faultcode", "soap:Server")
                 writer.WriteElementString("faultstring", CType(result, Exception).Message)
+                ' A detail element marks a fault of the body, not of a header.
+                writer.WriteElementString("detail", String.Empty)
             Else
-                writer.WriteStartElement(method & "Response", SearchNs)
-                writer.WriteStartElement(method & "Result", SearchNs)
+                writer.WriteStartElement(method & "Response", SearchNs.NamespaceName)
+                writer.WriteStartElement(method & "Result", SearchNs.NamespaceName)
                 If TypeOf result Is DataSet Then
                     ' Schema, then diffgram, as .NET web services write a DataSet.
                     CType(result, IXmlSerializable).WriteXml(writer)
