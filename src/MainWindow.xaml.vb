@@ -58,13 +58,11 @@ Partial Public Class MainWindow
 
         chkIncSpecialTermsResults.IsChecked = My.Settings.IncludeSpecialTermsResults
 
-        ' The language is restored before the provider, and the order has an effect. When the
-        ' saved provider is SharePoint, setting it below rebuilds the language list and selects
-        ' MSSQL, so a saved Keyword choice is replaced. A saved MSSQL value matches no item here
-        ' and leaves the FQL default until the provider change.
-        cboQueryLanguage.SelectedValue = My.Settings.QueryLanguage
-
+        ' The provider is restored before the language: setting a saved SharePoint provider
+        ' rebuilds the language list (MSSQL, Keyword), and the saved language is then chosen from it.
         cboResultProvider.SelectedValue = My.Settings.ResultsProvider
+
+        cboQueryLanguage.SelectedValue = My.Settings.QueryLanguage
 
         cboEnableSpellCheck.SelectedValue = My.Settings.EnableSpellcheck
 
@@ -271,13 +269,14 @@ Partial Public Class MainWindow
                 dgScopes.DataContext = _metaDS.Tables("Scopes")
 
 
+                dgXRANK.DataContext = tblXrank 'Add the new XRANK table
+                ' Column 1 of dgXRANK is its Query Type combo. The XRANK grid is bound whatever
+                ' the provider, so XRANK works after a switch to FAST.
+                DirectCast(dgXRANK.Columns(1), DataGridComboBoxColumn).ItemsSource = _queryTypesFAST
+
                 Dim selectedProviderText As String = CType(cboResultProvider.SelectedItem, ComboBoxItem).Content
                 If selectedProviderText = "FAST" Then
                     dgMetadata.DataContext = _metaDS.Tables("FASTSearchProperties")
-                    dgXRANK.DataContext = tblXrank 'Add the new XRANK table
-                    ' Column 1 of dgXRANK is its Query Type combo. The XRANK grid is bound only
-                    ' when FAST is the selected provider at load time.
-                    DirectCast(dgXRANK.Columns(1), DataGridComboBoxColumn).ItemsSource = _queryTypesFAST
 
                 Else
                     dgMetadata.DataContext = _metaDS.Tables("Properties")
@@ -1311,6 +1310,8 @@ Partial Public Class MainWindow
             If Not includeRefinerEle Is Nothing Then queryEle.Add(includeRefinerEle)
 
             If Not returnPropsEle Is Nothing Then queryEle.Add(returnPropsEle)
+
+            queryEle.Add(GetUserContextElement())
 
             If Not queryEle Is Nothing Then querypacketEle.Add(queryEle)
             querypacketDoc.Add(querypacketEle)

@@ -278,7 +278,12 @@ Partial Public Class SearchResultsWindow
         Dim result? As Boolean = dlg.ShowDialog()
         If result = True Then
             Dim filename As String = dlg.FileName
-            _resultsDS.WriteXml(filename)
+            ' A window filled by Run Query has no DataSet; its results XML is saved instead.
+            If _resultsDS Is Nothing Then
+                File.WriteAllText(filename, txtResultsXml.Text)
+            Else
+                _resultsDS.WriteXml(filename)
+            End If
         End If
     End Sub
 
@@ -290,8 +295,9 @@ Partial Public Class SearchResultsWindow
         Try
             'Retrieve the selected item(s) from the dgRefine datagrid. Each item that has th AddRefinement=True will be added to the Query formula in the TextEditor
             Dim dt As DataTable = dgRefiner.DataContext
-            ' Reads the checked state back through the DataSet's XML, so only edits already
-            ' committed to the rows count.
+            ' Commits the grid's pending edit first, so a fresh tick reaches the row before the
+            ' checked state is read back through the DataSet's XML.
+            dgRefiner.CommitEdit(Controls.DataGridEditingUnit.Row, True)
             Dim xdoc As XDocument = XDocument.Load(New StringReader(dt.DataSet.GetXml))
 
             Dim items = From item In xdoc.Descendants("RefinementResults")
