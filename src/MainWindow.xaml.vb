@@ -541,9 +541,9 @@ Partial Public Class MainWindow
                 If qtp = "CONTAINS" Then
                     ' The text is wrapped in double quotes inside the single-quoted literal, so
                     ' CONTAINS treats it as one phrase: budget report becomes CONTAINS ('"budget
-                    ' report"'). This branch does not pass through EncodeCriteria; the FREETEXT
-                    ' branch does.
-                    whereClause.Append("CONTAINS ('""" & tempQuery & """') ")
+                    ' report"'). An apostrophe is doubled so it does not end the literal; this
+                    ' branch does not pass through EncodeCriteria, the FREETEXT branch does.
+                    whereClause.Append("CONTAINS ('""" & tempQuery.Replace("'", "''") & """') ")
                 Else
                     whereClause.Append("FREETEXT(DefaultProperties, '")
                     whereClause.Append(EncodeCriteria(tempQuery) & "') ")
@@ -556,7 +556,7 @@ Partial Public Class MainWindow
             If fullTextQuery.Count > 0 Then
                 For Each element As XElement In fullTextQuery
                     Dim mpName As String = element.Element("Name").Value
-                    Dim mpQueryTerm As String = element.Element("QueryTerm").Value
+                    Dim mpQueryTerm As String = element.Element("QueryTerm").Value.Replace("'", "''")
                     Dim mpType As String = element.Element("Type").Value
                     Dim mpQueryType As String = element.Element("QueryType").Value.ToLower
 
@@ -796,7 +796,7 @@ Partial Public Class MainWindow
                 retVal = GetFilterQueryBoolean(mpElement)
             Case "system.decimal"
                 retVal = GetFilterQueryDecimal(mpElement)
-            Case "system.float"
+            Case "system.double"
                 retVal = GetFilterQueryFloat(mpElement)
             Case Else
                 retVal = GetFilterQueryString(mpElement)

@@ -27,6 +27,7 @@ Partial Public Class SearchResultsWindow
     Private _intEndResultsShowing As Integer
     Private _wsQueryType As WSQueryType
     Private _query As String
+    Private _tempfile As String
 
     Private Enum WSQueryType
         Query
@@ -89,9 +90,10 @@ Partial Public Class SearchResultsWindow
 
         'Save the returned results xml to a temp file and navigate to it
         Dim tempfile As String = String.Empty
-        ' GetTempFileName creates an empty .tmp file. The .xml path beside it is the file that
-        ' is written and shown in the browser control.
-        tempfile = Path.ChangeExtension(System.IO.Path.GetTempFileName(), "xml")
+        ' A fresh .xml name in the temp folder is written and shown in the browser control, and
+        ' the file is deleted when the window closes.
+        tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+        _tempfile = tempfile
         Dim readerSettings As New XmlReaderSettings()
         ' DTDs are parsed, but with no resolver no external DTD or entity is fetched.
         readerSettings.DtdProcessing = DtdProcessing.Parse
@@ -123,7 +125,7 @@ Partial Public Class SearchResultsWindow
 
             ResultsWindow.Title = "ResultsWindow ShowingResults: " & _showResultString
         Catch ex As Exception
-
+            MessageBox.Show(ex.Message)
         End Try
 
 
@@ -219,7 +221,8 @@ Partial Public Class SearchResultsWindow
 
             'Save the returned results xml to a temp file and navigate to it
             Dim tempfile As String = String.Empty
-            tempfile = Path.ChangeExtension(System.IO.Path.GetTempFileName(), "xml")
+            tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+            _tempfile = tempfile
             Dim resultsXml As New XmlDocument
             resultsXml.LoadXml(_resultsDS.GetXml())
             resultsXml.Save(tempfile)
@@ -241,7 +244,8 @@ Partial Public Class SearchResultsWindow
 
         'Save the returned results xml to a temp file and navigate to it
         Dim tempfile As String = String.Empty
-        tempfile = Path.ChangeExtension(System.IO.Path.GetTempFileName(), "xml")
+        tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+        _tempfile = tempfile
         Dim doc As New XmlDocument
         doc.XmlResolver = Nothing
         doc.LoadXml(resultsXmlString)
@@ -381,6 +385,10 @@ Partial Public Class SearchResultsWindow
 
     End Sub
 
+    Private Sub Window_Closed(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Me.Closed
+        If _tempfile IsNot Nothing Then File.Delete(_tempfile)
+    End Sub
+
     Private Sub InitWS()
         Dim myNetCred As NetworkCredential = New NetworkCredential(_username, _password, _domain)
 
@@ -474,7 +482,7 @@ Partial Public Class SearchResultsWindow
         Dim dlg As New Microsoft.Win32.SaveFileDialog()
         dlg.FileName = "All_Results"
         dlg.DefaultExt = ".xml"
-        dlg.Filter = "XML file (*.xml)"
+        dlg.Filter = "XML file (*.xml)|*.xml"
 
         Dim result? As Boolean = dlg.ShowDialog()
         If result = True Then
@@ -486,6 +494,7 @@ Partial Public Class SearchResultsWindow
         Do While countResults < CInt(_numTotalResults)
             Dim tempCountInt As String = "1000"
             Dim ds As New XDocument
+            countResults += CInt(tempCountInt)
         Loop
     End Sub
 
