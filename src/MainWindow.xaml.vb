@@ -326,10 +326,10 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub btnGenerateQuery_Click(sender As System.Object, e As System.Windows.RoutedEventArgs) Handles btnGenerateQuery.Click
         If _isMetaDataRetrieved Then
-            CreateQueryXml2()
+            CreateQueryXml()
         Else
             If GetMetaData() Then
-                CreateQueryXml2()
+                CreateQueryXml()
             End If
         End If
     End Sub
@@ -467,8 +467,8 @@ Partial Public Class MainWindow
     ''' term and no checked scope.
     ''' </summary>
     Private Function MakeMSSQLQuery() As String
-        Dim scopesTable As DataTable = dgMetadata.DataContext
-        Dim doc As XDocument = XDocument.Load(New StringReader(scopesTable.DataSet.GetXml))
+        Dim metapropsTable As DataTable = dgMetadata.DataContext
+        Dim doc As XDocument = XDocument.Load(New StringReader(metapropsTable.DataSet.GetXml))
 
         'Grab properties to be returned
         Dim mpQuery As IEnumerable(Of XElement) = From rp In doc.Descendants("Properties")
@@ -634,8 +634,8 @@ Partial Public Class MainWindow
     ''' author:"smith" plus a trailing space.
     ''' </summary>
     Private Function MakeKeywordQuery() As String
-        Dim scopesTable As DataTable = dgMetadata.DataContext
-        Dim doc As XDocument = XDocument.Load(New StringReader(scopesTable.DataSet.GetXml))
+        Dim metapropsTable As DataTable = dgMetadata.DataContext
+        Dim doc As XDocument = XDocument.Load(New StringReader(metapropsTable.DataSet.GetXml))
         Dim tempQuery As String = String.Empty
 
         Dim qtCollection As New StringCollection
@@ -1094,10 +1094,10 @@ Partial Public Class MainWindow
             If chkXRANK.IsChecked = True Then
 
                 'Scrape out the checked stuff here...
-                Dim scopesTable As DataTable = dgXRANK.DataContext
-                Dim doc As XDocument = XDocument.Load(New StringReader(scopesTable.DataSet.GetXml))
+                Dim xrankTable As DataTable = dgXRANK.DataContext
+                Dim doc As XDocument = XDocument.Load(New StringReader(xrankTable.DataSet.GetXml))
 
-                Dim xrnakCollection As New StringCollection
+                Dim xrankCollection As New StringCollection
                 Dim mpQuery As IEnumerable(Of XElement) = From rp In doc.Descendants("FASTXrankProperties")
                                                           Where Not CStr(rp.Element("BoostTerm").Value) = String.Empty
                                                           Select rp
@@ -1118,7 +1118,7 @@ Partial Public Class MainWindow
                                                 mpName,
                                                 mpQueryType,
                                                 mpBoostTerm)
-                    xrnakCollection.Add(parsedQuery)
+                    xrankCollection.Add(parsedQuery)
                 Next
 
                 If txtXRANKBoostTerm.Text.Trim <> String.Empty Then
@@ -1127,11 +1127,11 @@ Partial Public Class MainWindow
                     Dim genQuery As String = String.Format("{0}(""{1}"")",
                                             "string",
                                             genCriteria)
-                    xrnakCollection.Add(genQuery)
+                    xrankCollection.Add(genQuery)
                 End If
 
 
-                If xrnakCollection.Count > 0 Then
+                If xrankCollection.Count > 0 Then
 
                     Dim sbReturnProps As New System.Text.StringBuilder()
                     'Add the searchtext.
@@ -1139,10 +1139,10 @@ Partial Public Class MainWindow
 
                     'Grab the querystring
                     Dim i As Integer = 1
-                    For Each qt As String In xrnakCollection
+                    For Each qt As String In xrankCollection
                         sbReturnProps.Append(qt)
                         'Add parameter delimiter as needed.
-                        If i < xrnakCollection.Count Then
+                        If i < xrankCollection.Count Then
                             sbReturnProps.Append(", ")
                         End If
                         i += 1
@@ -1236,7 +1236,7 @@ Partial Public Class MainWindow
     ''' it. Property warnings from the helpers appear as message boxes, but the packet is still
     ''' produced.
     ''' </summary>
-    Private Sub CreateQueryXml2()
+    Private Sub CreateQueryXml()
         Me.Cursor = Cursors.Wait
 
         Try
@@ -1334,8 +1334,8 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub SetSortingProperties()
 
-        Dim _resultProvider As String = CType(cboResultProvider.SelectedItem, ComboBoxItem).Content
-        If _resultProvider = "FAST" Then
+        Dim resultProvider As String = CType(cboResultProvider.SelectedItem, ComboBoxItem).Content
+        If resultProvider = "FAST" Then
 
             Dim mpXDoc As XDocument = XDocument.Load(New StringReader(_metaDS.GetXml))
 
@@ -1556,8 +1556,8 @@ Partial Public Class MainWindow
 
     Private Function GetReturnPropertiesElement() As XElement
 
-        Dim scopesTable As DataTable = dgMetadata.DataContext
-        Dim mpXDoc As XDocument = XDocument.Load(New StringReader(scopesTable.DataSet.GetXml))
+        Dim metapropsTable As DataTable = dgMetadata.DataContext
+        Dim mpXDoc As XDocument = XDocument.Load(New StringReader(metapropsTable.DataSet.GetXml))
         Dim retPropsEle As XElement = New XElement("Properties")
         Dim currentProvider As String = CType(cboResultProvider.SelectedItem, ComboBoxItem).Content
 

@@ -120,10 +120,10 @@ Partial Public Class SearchResultsWindow
             ' This is the last row number on this page. For example, StartAt 1 and Count 10
             ' give 10, which shows as "1 - 10".
             _intEndResultsShowing = CInt(_startAt) + CInt(_countResults) - 1
-            Dim _showResultString As String = _startAt & " - " & _intEndResultsShowing
-            lblShowingResults.Content = _showResultString
+            Dim showResultString As String = _startAt & " - " & _intEndResultsShowing
+            lblShowingResults.Content = showResultString
 
-            ResultsWindow.Title = "ResultsWindow ShowingResults: " & _showResultString
+            ResultsWindow.Title = "ResultsWindow ShowingResults: " & showResultString
         Catch ex As Exception
             MessageBox.Show(ex.Message)
         End Try
@@ -158,8 +158,8 @@ Partial Public Class SearchResultsWindow
 
             ' For example, StartAt 11 and Count 10 give 20. Query Next then starts at 21.
             _intEndResultsShowing = CInt(_startAt) + CInt(_countResults) - 1
-            Dim _showResultString As String = _startAt & " - " & _intEndResultsShowing
-            lblShowingResults.Content = _showResultString
+            Dim showResultString As String = _startAt & " - " & _intEndResultsShowing
+            lblShowingResults.Content = showResultString
 
 
             Dim dsProps As PropertyCollection = _resultsDS.ExtendedProperties
@@ -227,7 +227,7 @@ Partial Public Class SearchResultsWindow
             resultsXml.LoadXml(_resultsDS.GetXml())
             resultsXml.Save(tempfile)
             ieXML.Navigate(tempfile)
-            ResultsWindow.Title = "ResultsWindow QueryTerms: " & strQueryTerms & " ShowingResults: " & _showResultString
+            ResultsWindow.Title = "ResultsWindow QueryTerms: " & strQueryTerms & " ShowingResults: " & showResultString
 
 
         Catch ex As Exception
@@ -327,8 +327,8 @@ Partial Public Class SearchResultsWindow
                 ' appends them again.
                 For Each item In items
                     Dim refinementTokenValue As String = item.Element("RefinementToken").Value
-                    Dim newRefinmentFilterElement As New XElement("RefinementFilter", refinementTokenValue)
-                    queryxdoc.Element("QueryPacket").Element("Query").Element("RefinementFilters").Add(newRefinmentFilterElement)
+                    Dim newRefinementFilterElement As New XElement("RefinementFilter", refinementTokenValue)
+                    queryxdoc.Element("QueryPacket").Element("Query").Element("RefinementFilters").Add(newRefinementFilterElement)
                 Next
                 ' Only the text box changes here. Query Next pages from the stored query,
                 ' while Rerun sends the text box.
