@@ -391,9 +391,6 @@ Partial Public Class MainWindow
     Private Sub cboResultProvider_SelectionChanged(sender As System.Object, e As System.Windows.Controls.SelectionChangedEventArgs) Handles cboResultProvider.SelectionChanged
         Dim selectedItem As ComboBoxItem = cboResultProvider.SelectedItem
         If selectedItem.Content = "FAST" Then
-            Dim curCount As Integer = cboQueryLanguage.Items.Count - 1
-
-            Dim startNum As Integer = 0
             ' Clearing and refilling raises cboQueryLanguage.SelectionChanged, first with no
             ' selection and then with the new first item. That updates whether the scopes grid is
             ' enabled.
@@ -420,8 +417,6 @@ Partial Public Class MainWindow
                 DirectCast(dgMetadata.Columns(7), DataGridComboBoxColumn).ItemsSource = _queryTypesFAST
             End If
         Else
-            Dim curCount As Integer = cboQueryLanguage.Items.Count - 1
-            Dim startNum As Integer = 0
             cboQueryLanguage.Items.Clear()
             Dim itemA As ComboBoxItem = New ComboBoxItem()
             itemA.Content = "MSSQL"
@@ -475,10 +470,8 @@ Partial Public Class MainWindow
                                                   Where CBool(rp.Element("IncludeInResults").Value)
                                                   Select rp
 
-        Dim returnProps As String = String.Empty
         Dim tempQuery As String
         Dim qtPropertycollection As StringCollection
-        Dim scopeCollection As StringCollection
         Dim retCount As Integer = 1
 
 
@@ -528,7 +521,7 @@ Partial Public Class MainWindow
 
         'Next, grab any querytext from metadata
         Dim fullTextQuery As IEnumerable(Of XElement) = From rp In doc.Descendants("Properties")
-                                                        Where Not CStr(rp.Element("QueryTerm").Value) = String.Empty
+                                                        Where Not rp.Element("QueryTerm").Value = String.Empty
                                                         Select rp
         'If there's either a query string or a property query term, then do the query
         If tempQuery <> String.Empty OrElse fullTextQuery.Count > 0 OrElse scopeQuery.Count > 0 Then
@@ -636,7 +629,6 @@ Partial Public Class MainWindow
     Private Function MakeKeywordQuery() As String
         Dim metapropsTable As DataTable = dgMetadata.DataContext
         Dim doc As XDocument = XDocument.Load(New StringReader(metapropsTable.DataSet.GetXml))
-        Dim tempQuery As String = String.Empty
 
         Dim qtCollection As New StringCollection
         qtCollection.Add(txtQueryTerms.Text.Trim)
@@ -650,8 +642,7 @@ Partial Public Class MainWindow
 
         If scopeQuery.Count > 0 Then
             For Each element As XElement In scopeQuery
-                Dim mpScope As String = String.Empty
-                mpScope = element.Element("Name").Value
+                Dim mpScope As String = element.Element("Name").Value
                 qtCollection.Add("scope:""" & mpScope & """")
 
             Next
@@ -660,7 +651,7 @@ Partial Public Class MainWindow
         'if any properties for fast keyword queryability
         'Grab properties with a query term
         Dim mpQuery As IEnumerable(Of XElement) = From rp In doc.Descendants("FASTSearchProperties")
-                                                  Where Not CStr(rp.Element("QueryTerm").Value) = String.Empty
+                                                  Where Not rp.Element("QueryTerm").Value = String.Empty
                                                   Select rp
 
         If mpQuery.Count > 0 Then
@@ -689,9 +680,7 @@ Partial Public Class MainWindow
 
         Next
 
-        tempQuery = sbReturnProps.ToString
-
-        Return tempQuery
+        Return sbReturnProps.ToString
     End Function
 
     ''' <summary>
@@ -720,7 +709,7 @@ Partial Public Class MainWindow
         'if any properties for fqlable
         'Grab properties with a query term
         mpQuery = From rp In doc.Descendants("FASTSearchProperties")
-                  Where Not CStr(rp.Element("QueryTerm").Value) = String.Empty
+                  Where Not rp.Element("QueryTerm").Value = String.Empty
                   Select rp
 
         If mpQuery.Count > 0 Then
@@ -728,11 +717,6 @@ Partial Public Class MainWindow
 
                 Dim mpFTQ As Boolean = CBool(element.Element("FullTextQueriable").Value)
                 If mpFTQ Then
-                    Dim mpName As String = element.Element("Name").Value.ToLower
-                    Dim mpQueryType As String = element.Element("QueryType").Value
-                    Dim mpQueryTerm As String = element.Element("QueryTerm").Value
-                    Dim mpType As String = element.Element("Type").Value
-
                     retProps = GetFilterQuery(element)
                     qtCollection.Add(retProps)
                 End If
@@ -755,16 +739,10 @@ Partial Public Class MainWindow
                 Next
                 sb.Append(")")
 
-                Dim criteria As String = AddXRANKToQuery(sb.ToString)
-
-                Return criteria
+                Return AddXRANKToQuery(sb.ToString)
             Else
                 'There's only 1 clause.
-                Dim retVal As String = String.Empty
-                retVal = qtCollection.Item(0)
-
-                Dim fqlQuery As String = AddXRANKToQuery(retVal)
-                Return fqlQuery
+                Return AddXRANKToQuery(qtCollection.Item(0))
             End If
 
         End If
@@ -780,9 +758,6 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Function GetFilterQuery(ByVal mpElement As XElement) As String
         Dim retVal As String = String.Empty
-        Dim mpName As String = mpElement.Element("Name").Value.ToLower
-        Dim mpQueryType As String = mpElement.Element("QueryType").Value
-        Dim mpQueryTerm As String = mpElement.Element("QueryTerm").Value
         Dim mpType As String = mpElement.Element("Type").Value.ToLower
 
         Select Case mpType
@@ -1099,7 +1074,7 @@ Partial Public Class MainWindow
 
                 Dim xrankCollection As New StringCollection
                 Dim mpQuery As IEnumerable(Of XElement) = From rp In doc.Descendants("FASTXrankProperties")
-                                                          Where Not CStr(rp.Element("BoostTerm").Value) = String.Empty
+                                                          Where Not rp.Element("BoostTerm").Value = String.Empty
                                                           Select rp
 
 
@@ -1166,9 +1141,7 @@ Partial Public Class MainWindow
                     'Close parenthesis.
                     sbReturnProps.Append(")")
 
-                    Dim tQuery As String = sbReturnProps.ToString
-
-                    Return tQuery
+                    Return sbReturnProps.ToString
                 Else
                     Return queryText
 

@@ -89,10 +89,9 @@ Partial Public Class SearchResultsWindow
         _query = queryDoc.ToString()
 
         'Save the returned results xml to a temp file and navigate to it
-        Dim tempfile As String = String.Empty
         ' A fresh .xml name in the temp folder is written and shown in the browser control, and
         ' the file is deleted when the window closes.
-        tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+        Dim tempfile As String = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
         _tempfile = tempfile
         Dim readerSettings As New XmlReaderSettings()
         ' DTDs are parsed, but with no resolver no external DTD or entity is fetched.
@@ -220,8 +219,7 @@ Partial Public Class SearchResultsWindow
             End If
 
             'Save the returned results xml to a temp file and navigate to it
-            Dim tempfile As String = String.Empty
-            tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+            Dim tempfile As String = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
             _tempfile = tempfile
             Dim resultsXml As New XmlDocument
             resultsXml.LoadXml(_resultsDS.GetXml())
@@ -243,8 +241,7 @@ Partial Public Class SearchResultsWindow
     Public Sub SetXml(ByVal resultsXmlString As String)
 
         'Save the returned results xml to a temp file and navigate to it
-        Dim tempfile As String = String.Empty
-        tempfile = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
+        Dim tempfile As String = Path.Combine(Path.GetTempPath(), Path.ChangeExtension(Path.GetRandomFileName(), "xml"))
         _tempfile = tempfile
         Dim doc As New XmlDocument
         doc.XmlResolver = Nothing
