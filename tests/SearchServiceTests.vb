@@ -27,7 +27,7 @@ Public Class SearchServiceTests
     End Sub
 
     ''' <summary>
-    ''' A packet as MainWindow.CreateQueryXml2 writes it for the FAST provider.
+    ''' A packet as MainWindow.CreateQueryXml writes it for the FAST provider.
     ''' </summary>
     Private Shared Function Packet(ByVal fql As String, ByVal startAt As Integer, ByVal count As Integer, ByVal ParamArray more() As XElement) As String
         Dim queryEle As XElement =
